@@ -1038,6 +1038,66 @@ Public Class TankVStyle
     Private randomDriverModelList As List(Of Model)
     Private clearListItems As List(Of TClearList)
 
+    Public Sub New()
+        Interval = 10
+        AddHandler Tick, AddressOf general_tick
+        AddHandler MyBase.KeyDown, AddressOf keyDown
+        AddHandler MyBase.KeyUp, AddressOf keyUp
+        AddHandler ConsoleCommand, AddressOf console_CMD
+        AddHandler PerFrameDrawing, AddressOf GraphicsEventHandler
+
+        myNative = New SomeNativeCalls
+        myControl = New XControls
+        tankModel = New Model("tank")
+        tankDriverModel = New Model("m_y_nhelipilot")
+        cannonModel = New Model("tank_cannon")
+        turretModel = New Model("tank_turret")
+        taxiModel_1 = New Model("taxi")
+        taxiModel_2 = New Model("taxi2")
+        taxiModel_3 = New Model("cabby")
+        animSetShoot = New AnimationSet("veh@std")
+
+        copsWithRPGList = New List(Of Ped)
+        savePointList = New List(Of TSavePoint)
+        randomCarModelList = New List(Of Model)
+        randomDriverModelList = New List(Of Model)
+        clearListItems = New List(Of TClearList)
+        turnSoundID = -1
+
+        spawnPoint = New Vector3(-1235.1, 242.6, 3.1)
+        savePointList.Add(New TSavePoint(-408.3, 1366.2, 12.3, 180))
+        savePointList.Add(New TSavePoint(1215.7, -712.4, 13.5, 90))
+
+        For Each sp As TSavePoint In savePointList
+            sp.createTank = settingsGetString("createTank", "savedTank_" & savePointList.IndexOf(sp), "0")
+        Next
+
+        hkShoot = [Enum].Parse(GetType(Keys), settingsGetString("hkShoot", "SETTINGS", "E"), True)
+        hkShootXBoxControl = settingsGetString("hkShootXBoxControl", "SETTINGS", "7")
+        bUseCustomRes = settingsGetString("bUseCustomRes", "SETTINGS", "False")
+        custom_width = settingsGetString("custom_width", "SETTINGS", "1680")
+        custom_height = settingsGetString("custom_height", "SETTINGS", "1050")
+        bUseTextures = settingsGetString("bUseTextures", "SETTINGS", "True")
+        bUseTaxiBugFix = settingsGetString("bUseTaxiBugFix", "SETTINGS", "False")
+        bTaxiBugFixOnly = settingsGetString("bTaxiBugFixOnly", "SETTINGS", "False")
+
+        If bUseCustomRes Then
+            width_Coef = custom_width / 1680
+            height_Coef = custom_height / 1050
+        Else
+            width_Coef = Game.Resolution.Width / 1680
+            height_Coef = Game.Resolution.Height / 1050
+        End If
+
+        Dim folder As String = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(TankVStyle).Assembly.Location), "TankVStyle")
+        soundShoot = New SomeNativeCalls.NIBSoundPlayer(IO.Path.Combine(folder, "shoot.wav"))
+        soundDamageAlert = New SomeNativeCalls.NIBSoundPlayer(IO.Path.Combine(folder, "damage_alert.wav"))
+        soundIdle = New SomeNativeCalls.TSmoothSoundChange(IO.Path.Combine(folder, "idle.wav"))
+        texCrosshair = New Texture(IO.File.ReadAllBytes(IO.Path.Combine(folder, "crosshair.png")))
+
+        bModOK = True
+    End Sub
+
     ''' <summary>
     ''' Every 2 s, keeps a tank at spawnPoint while the player is within 200 m, making at most one
     ''' per 4 minutes, then checks the hideouts.
