@@ -111,7 +111,7 @@ Public Class TankVStyle
             If bDisplay AndAlso sMsg.Length > 0 AndAlso timeCount < time Then
                 ' A message lasts time/20 draw calls, so the default 3000 gives 150.
                 timeCount += 20
-                drawTextWithEffect(e, sMsg, x * height_Coef, 950)
+                drawTextWithEffect(e, sMsg, x, 950)
             End If
         End Sub
     End Class
@@ -1202,7 +1202,9 @@ Public Class TankVStyle
         If bForce OrElse Now.Subtract(timeWaitCreateEnemyTank).TotalMilliseconds > 30000 Then
             timeWaitCreateEnemyTank = Now
 
-            Dim t As New TAttackingTank(World.GetNextPositionOnStreet(Player.Character.Position.Around(100)))
+            ' Without a given place, the tank comes at a street point around the player.
+            If pos = Vector3.Zero Then pos = World.GetNextPositionOnStreet(Player.Character.Position.Around(100))
+            Dim t As New TAttackingTank(pos)
 
             If bForce Then
                 If Exists(t) AndAlso Exists(t.attacker) AndAlso Exists(t.attacker.tank) Then Game.Console.Print("Enemy tank created...")
@@ -1674,7 +1676,7 @@ Public Class TankVStyle
                     wantedLevel = 3
                 End If
 
-                KeepWantedLevelValue = wantedLevel
+                If wantedLevel > KeepWantedLevelValue Then KeepWantedLevelValue = wantedLevel
 
                 ' In a tank, four stars bring up to two enemy tanks; otherwise five stars bring
                 ' one. createEnemyTank adds its 30 s wait.
@@ -1916,7 +1918,7 @@ Public Class TankVStyle
     End Sub
 
     Public Shared Sub drawTextWithEffect(ByVal e As GraphicsEventArgs, ByVal text As String, ByVal x As Double, ByVal y As Double)
-        e.Graphics.DrawRectangle(CSng(840 * height_Coef), CSng((y + 11) * height_Coef), CSng(1680 * width_Coef), CSng(29 * height_Coef), Color.FromArgb(100, 0, 0, 0))
+        e.Graphics.DrawRectangle(CSng(840 * width_Coef), CSng((y + 11) * height_Coef), CSng(1680 * width_Coef), CSng(29 * height_Coef), Color.FromArgb(100, 0, 0, 0))
         ' A black copy 2 units down and right is drawn under the grey text.
         e.Graphics.DrawText(text, CSng((x + 2) * width_Coef), CSng((y + 2) * height_Coef), Color.Black)
         e.Graphics.DrawText(text, CSng(x * width_Coef), CSng(y * height_Coef), Color.FromArgb(255, 200, 200, 200))

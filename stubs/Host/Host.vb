@@ -6,7 +6,7 @@ Public Class Host
 
     Private Const Help As String = "player X Y [HEADING] | vehicle MODEL [X Y [HEADING]] | ped MODEL [X Y | in VEHICLE [SEAT]] | enter [VEHICLE] | leave" & vbLf &
         "key KEY down|up | gamekey MoveForward|MoveBackward|Attack|Aim down|up | mouse DX DY | pad on|off | stick X Y | button N down|up" & vbLf &
-        "wanted N | submode N | cinematic on|off | speed S | arrest | kill | respawn | explode X Y | wait MS | show | natives [NAME]" & vbLf &
+        "wanted N | submode N | cinematic on|off | speed S | arrest | kill | respawn | explode X Y | wait MS | show | natives [NAME]: calls since the last natives" & vbLf &
         "any other line is a console command for the scripts"
     Private ReadOnly scripts As New List(Of Script)
     Private ReadOnly lastTicks As New Dictionary(Of Script, Date)
@@ -139,9 +139,14 @@ Public Class Host
             Case "show"
                 Show()
             Case "natives"
-                For Each g In World.NativeLog.Skip(nativesShown).Where(Function(c) w.Length = 1 OrElse c.StartsWith(w(1).ToUpperInvariant() & "(")).GroupBy(Function(c) c.Substring(0, c.IndexOf("(")))
-                    out.WriteLine("native " & g.Key & " x" & g.Count() & ", last " & g.Last())
-                Next
+                Dim calls As IEnumerable(Of String) = World.NativeLog.Skip(nativesShown)
+                If w.Length > 1 Then
+                    calls.Where(Function(c) c.StartsWith(w(1).ToUpperInvariant() & "(")).ToList().ForEach(Sub(c) out.WriteLine("native " & c))
+                Else
+                    For Each g In calls.GroupBy(Function(c) c.Substring(0, c.IndexOf("(")))
+                        out.WriteLine("native " & g.Key & " x" & g.Count() & ", last " & g.Last())
+                    Next
+                End If
                 nativesShown = World.NativeLog.Count
             Case Else
                 scripts.ForEach(Sub(s) Guard(Sub() s.RaiseConsoleCommand(New ConsoleEventArgs(line))))

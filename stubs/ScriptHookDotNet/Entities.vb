@@ -147,11 +147,11 @@ Namespace GTA
         End Sub
 
         Public Sub ApplyForce(ByVal direction As Vector3, Optional ByVal rotation As Vector3 = Nothing)
-            forces.Add("force " & direction.ToString())
+            forces.Add("force " & direction.ToString("0.0##"))
         End Sub
 
         Public Sub ApplyForceRelative(ByVal direction As Vector3, Optional ByVal rotation As Vector3 = Nothing)
-            forces.Add("relative force " & direction.ToString() & " turning " & rotation.ToString())
+            forces.Add("relative force " & direction.ToString("0.0##") & " turning " & rotation.ToString("0.0##"))
         End Sub
     End Class
 

@@ -85,7 +85,11 @@ Namespace GTA
         End Operator
 
         Public Overrides Function ToString() As String
-            Return String.Format(Globalization.CultureInfo.InvariantCulture, "({0:0.0}, {1:0.0}, {2:0.0})", X, Y, Z)
+            Return ToString("0.0")
+        End Function
+
+        Public Overloads Function ToString(ByVal format As String) As String
+            Return String.Format(Globalization.CultureInfo.InvariantCulture, "({0:" & format & "}, {1:" & format & "}, {2:" & format & "})", X, Y, Z)
         End Function
     End Structure
 

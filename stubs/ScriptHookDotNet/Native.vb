@@ -55,7 +55,7 @@ Namespace GTA.Native
                     Dim a As Vector3 = V(args, 1), b As Vector3 = V(args, 4)
                     Return RecentExplosions().Any(Function(e) e.Position.X >= Math.Min(a.X, b.X) AndAlso e.Position.X <= Math.Max(a.X, b.X) AndAlso e.Position.Y >= Math.Min(a.Y, b.Y) AndAlso e.Position.Y <= Math.Max(a.Y, b.Y) AndAlso e.Position.Z >= Math.Min(a.Z, b.Z) AndAlso e.Position.Z <= Math.Max(a.Z, b.Z))
                 Case "HAS_CHAR_SPOTTED_CHAR"
-                    Return DirectCast(args(0), Ped).Position.DistanceTo(DirectCast(args(1), Ped).Position) < 100
+                    Return DirectCast(args(0), Ped).Position.DistanceTo(DirectCast(args(1), Ped).Position) < 150
                 Case "HAS_CHAR_BEEN_ARRESTED"
                     Return args(0) Is Game.LocalPlayer.Character AndAlso Game.LocalPlayer.Arrested
                 Case "ATTACH_OBJECT_TO_OBJECT"
