@@ -1065,8 +1065,8 @@ Public Class TankVStyle
         turnSoundID = -1
 
         spawnPoint = New Vector3(-1235.1, 242.6, 3.1)
-        savePointList.Add(New TSavePoint(-408.3, 1366.2, 12.3, 180))
-        savePointList.Add(New TSavePoint(1215.7, -712.4, 13.5, 90))
+        savePointList.Add(New TSavePoint(-408.3, 1366.2, 2.5, 180))
+        savePointList.Add(New TSavePoint(1215.7, -712.4, 3.1, 90))
 
         For Each sp As TSavePoint In savePointList
             sp.createTank = settingsGetString("createTank", "savedTank_" & savePointList.IndexOf(sp), "0")
