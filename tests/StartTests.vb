@@ -12,4 +12,12 @@ enemytank")
         Assert.Contains("drawn: rectangle 2x2 centred at", shown)
         Assert.Contains("console: Creating enemy tank", shown)
     End Sub
+
+    <Fact>
+    Public Sub ScalesTheDrawingToTheCustomResolution()
+        Assert.Contains("drawn: sprite (141 bytes) 125x125 at", Start("bUseCustomRes=True").Run("vehicle tank
+enter
+wait 300
+show"))
+    End Sub
 End Class

@@ -86,7 +86,7 @@ wait 700
 show")
         Assert.Matches("script camera at .* rotation \(9.0, 0.0, 350.0\)", shown)
 
-        shown = game.Run("submode 5
+        shown = game.Run("cinematic on
 wait 1000
 show")
         Assert.Contains("game camera at", shown)
