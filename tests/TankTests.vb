@@ -152,8 +152,10 @@ wait 300
 show")
         Assert.Matches("vehicle #2 tank at \(5.0, 0.0, 1.2\) heading 0 health (8[0-4]\d|850),", shown)
 
-        For hit As Integer = 2 To 7
-            shown = game.Run("wait 800
+        ' An explosion stays in the area for a second, so the one 300 ms later is charged then; the
+        ' five further, 1.2 s apart, make seven hits of 150 or more: at or below zero.
+        For hit As Integer = 3 To 7
+            shown = game.Run("wait 1100
 explode 5 0
 wait 100
 show")

@@ -36,11 +36,13 @@ Namespace NAudio.Wave
         End Sub
 
         Public Sub Play() Implements IWavePlayer.Play
-            If state = PlaybackState.Playing Then Exit Sub
-            state = PlaybackState.Playing
-            If worker IsNot Nothing AndAlso worker.IsAlive Then Exit Sub
-            worker = New Threading.Thread(AddressOf Run) With {.IsBackground = True}
-            worker.Start()
+            SyncLock Me
+                If state = PlaybackState.Playing Then Exit Sub
+                state = PlaybackState.Playing
+                If worker IsNot Nothing Then Exit Sub
+                worker = New Threading.Thread(AddressOf Run) With {.IsBackground = True}
+                worker.Start()
+            End SyncLock
         End Sub
 
         Public Sub [Stop]() Implements IWavePlayer.Stop
@@ -57,10 +59,15 @@ Namespace NAudio.Wave
                 Playing.Add(Me)
             End SyncLock
             Dim buffer(provider.WaveFormat.AverageBytesPerSecond \ 10 - 1) As Byte
-            Do While state <> PlaybackState.Stopped
+            Dim done As Boolean
+            Do
                 If state = PlaybackState.Playing AndAlso provider.Read(buffer, 0, buffer.Length) = 0 Then state = PlaybackState.Stopped
                 Threading.Thread.Sleep(100)
-            Loop
+                SyncLock Me
+                    done = state = PlaybackState.Stopped
+                    If done Then worker = Nothing
+                End SyncLock
+            Loop Until done
             SyncLock Playing
                 Playing.Remove(Me)
             End SyncLock
