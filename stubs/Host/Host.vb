@@ -55,7 +55,11 @@ Public Class Host
     End Sub
 
     Private Shared Function F(ByVal w As String()) As Single()
-        Return w.Skip(1).Select(Function(s) If(Single.TryParse(s, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, Nothing), Single.Parse(s, Globalization.CultureInfo.InvariantCulture), 0.0F)).ToArray()
+        Return w.Skip(1).Select(Function(s)
+                                    Dim value As Single
+                                    Single.TryParse(s, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, value)
+                                    Return value
+                                End Function).ToArray()
     End Function
 
     Private Shared Function FindVehicle(ByVal id As String) As Vehicle
