@@ -72,6 +72,9 @@ mouse 100 0
 wait 100
 show")
         Assert.Matches("script camera at .* rotation \(0.0, 0.0, -10.0\), sub-mode 4", shown)
+        Dim crosshair As Match = Regex.Match(shown, "drawn: sprite .* at (-?[\d.]+),(-?[\d.]+)")
+        Assert.InRange(Single.Parse(crosshair.Groups(1).Value, Globalization.CultureInfo.InvariantCulture), 0, 1280)
+        Assert.InRange(Single.Parse(crosshair.Groups(2).Value, Globalization.CultureInfo.InvariantCulture), 0, 720)
 
         shown = game.Run("pad on
 stick 0 -100

@@ -136,9 +136,9 @@ Namespace GTA.Native
             Return Nothing
         End Function
 
-        ''' <summary>A plain perspective projection through the game camera, in pixels.</summary>
+        ''' <summary>A plain perspective projection through the camera that renders, in pixels.</summary>
         Private Function ToScreen(ByVal pos As Vector3) As Vector2
-            Dim cam As Camera = World.GameCamera, front As Vector3 = cam.Direction
+            Dim cam As Camera = Game.CurrentCamera, front As Vector3 = cam.Direction
             Dim h As Double = Helper.DegreeToRadian(cam.Rotation.Z)
             Dim right As New Vector3(CSng(Math.Cos(h)), CSng(Math.Sin(h)), 0)
             Dim up As New Vector3(right.Y * front.Z - right.Z * front.Y, right.Z * front.X - right.X * front.Z, right.X * front.Y - right.Y * front.X)
