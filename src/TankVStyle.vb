@@ -1480,6 +1480,9 @@ Public Class TankVStyle
                     t.tank = playerTank.tank
                     t.initialize()
                     idleTankList.Add(t)
+                ElseIf Player.Character.Health > 0 Then
+                    ' A tank already tracked takes the damage it got while driven.
+                    findTank(playerTank.tank, idleTankList).initialize()
                 End If
             End If
         End If

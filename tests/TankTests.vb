@@ -27,6 +27,17 @@ wait 1700
 show")
         Assert.Contains("vehicle #2 tank at (5.0, 0.0, 1.2) heading 0 health 1000, proof to bullets fire explosions collisions melee, speed", shown)
         Assert.Contains("ped #1 player at (30.0, 0.0, 1.0) heading 0 health 100, the player" & Environment.NewLine, shown)
+
+        ' Taken again, hit and left, the tank keeps in the idle tanks the damage it got.
+        shown = game.Run("enter 2
+wait 1300
+explode 5 0
+wait 1500
+leave
+player 30 0
+wait 1500
+show")
+        Assert.Matches("vehicle #2 tank at \(5.0, 0.0, 1.2\) heading 0 health (8[0-4]\d|850),", shown)
     End Sub
 
     <Fact>
