@@ -907,7 +907,7 @@ Public Class TankVStyle
                         attacker.cannon.Visible = False
                         attacker.turret.Visible = False
                         Game.WaitInCurrentScript(50)
-                        attacker.tank.MakeProofTo(True, True, True, True, True)
+                        attacker.tank.MakeProofTo(False, False, False, False, False)
                         attacker.tank.CanBeVisiblyDamaged = True
 
                         Native.Function.Call("SET_CAR_ONLY_DAMAGED_BY_RELATIONSHIP_GROUP", attacker.tank, 0)
@@ -1952,7 +1952,7 @@ Public Class TankVStyle
                             ' is over 100 m away and off screen. A car with no driver is moved
                             ' near the origin first.
                             If Now.Subtract(clearListItems(i).timeAlive).TotalMilliseconds > 15000 OrElse Not Exists(clearListItems(i).car) OrElse (clearListItems(i).car.Position.DistanceTo2D(Player.Character.Position) > 100 AndAlso Not clearListItems(i).car.isOnScreen) Then
-                                If Not Exists(clearListItems(i).car.GetPedOnSeat(VehicleSeat.Driver)) Then
+                                If Exists(clearListItems(i).car) AndAlso Not Exists(clearListItems(i).car.GetPedOnSeat(VehicleSeat.Driver)) Then
                                     Try
                                         clearListItems(i).car.Position = Vector3.Zero.Around(TRandom.Next(50, 175))
                                     Catch
@@ -2104,7 +2104,7 @@ Public Class TankVStyle
                                     seq.AddTask.WarpIntoVehicle(newCar, VehicleSeat.Driver)
                                     seq.AddTask.CruiseWithVehicle(newCar, 20, True)
                                     newDriver.Task.PerformSequence(seq)
-                                    clearListItems.Add(New TClearList(newCar, newDriver))
+                                    If Not clearListItems.Exists(Function(c) c.car = newCar) Then clearListItems.Add(New TClearList(newCar, newDriver))
                                 Else
                                     newCar.Position = Vector3.Zero.Around(100)
                                     myNative.NoLongerNeededSafely(newCar)
