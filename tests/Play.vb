@@ -7,6 +7,12 @@
 Public Module Play
     Public LastGame As AppDomain
 
+    ''' <summary>Puts a tank beside the player (#1) as #2 and takes it over.</summary>
+    Public Const TakeOver As String = "vehicle tank
+enter
+wait 300
+"
+
     ''' <summary>
     ''' The copy; each setting given as "name=value" replaces the shipped one.
     ''' </summary>

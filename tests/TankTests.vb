@@ -5,11 +5,6 @@ Imports System.Text.RegularExpressions
 ''' north; taken over, its turret is #3, its cannon #4 and its rocket #5.
 ''' </summary>
 Public Class TankTests
-    Private Const TakeOver As String = "vehicle tank
-enter
-wait 300
-"
-
     <Fact>
     Public Sub TakesOverAFreeTankAndHandsItToTheIdleTanksOnLeaving()
         Dim game As Host = Start()
