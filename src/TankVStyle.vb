@@ -740,7 +740,7 @@ Public Class TankVStyle
     Private camAux As Camera
     Private Shared tankModel As Model
     Private Shared tankDriverModel As Model
-    Private bResetPlayerProofs As GTA.Bone
+    Private bResetPlayerProofs As Boolean
     Private KeepWantedLevelValue As Short
     Private bWasAlive As Boolean
     Private animSetShoot As AnimationSet
@@ -1430,9 +1430,8 @@ Public Class TankVStyle
                     playerTank.tank = playerVeh
                     playerTank.initialize()
                     playerTank.bPlayerTank = True
-                    ' A nonzero value marks that the player's settings must be undone on leaving
-                    ' the tank.
-                    bResetPlayerProofs = -1
+                    ' Marks that the player's settings must be undone on leaving the tank.
+                    bResetPlayerProofs = True
                     Player.Character.Task.WarpIntoVehicle(playerVeh, VehicleSeat.Driver)
                     Player.Character.MakeProofTo(True, False, False, False, False)
                     Player.Character.WillFlyThroughWindscreen = False
@@ -1453,8 +1452,8 @@ Public Class TankVStyle
                 playerTank.cannonBall = Nothing
             End If
 
-            If bResetPlayerProofs <> 0 Then
-                bResetPlayerProofs = 0
+            If bResetPlayerProofs Then
+                bResetPlayerProofs = False
                 Player.Character.MakeProofTo(False, False, False, False, False)
                 Player.Character.WillFlyThroughWindscreen = True
                 Player.Character.CanBeDraggedOutOfVehicle = True

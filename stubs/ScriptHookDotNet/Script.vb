@@ -157,10 +157,6 @@ Namespace GTA
     Public Class ObjectCollection
     End Class
 
-    Public Enum Bone
-        Root = 0
-    End Enum
-
     Public Enum GameKey
         MoveForward
         MoveBackward
