@@ -778,7 +778,7 @@ Public Class TankVStyle
             Dim distance As Double
             Dim distance2D As Double
             Dim bCanSeePlayer As Boolean
-            Dim bPlayerDriveATank As Boolean
+            Dim bPlayerInOtherVehicle As Boolean
 
             Try
                 ' Without all parts, or once destroyed, the rest of the tick is skipped.
@@ -810,7 +810,7 @@ Public Class TankVStyle
                     Dim playerVehicle As Vehicle = Game.LocalPlayer.Character.CurrentVehicle
 
                     Try
-                        ' Tanks and helicopters are left out here, so bPlayerDriveATank is true
+                        ' Tanks and helicopters are left out here, so bPlayerInOtherVehicle is true
                         ' only for any other vehicle the player occupies.
                         If playerVehicle IsNot Nothing AndAlso (playerVehicle.Model.Hash = tankModel.Hash OrElse playerVehicle.Model.isHelicopter) Then
                             playerVehicle = Nothing
@@ -819,7 +819,7 @@ Public Class TankVStyle
 
                     End Try
 
-                    bPlayerDriveATank = playerVehicle IsNot Nothing
+                    bPlayerInOtherVehicle = playerVehicle IsNot Nothing
 
                     bCanSeePlayer = Native.Function.Call(Of Boolean)("HAS_CHAR_SPOTTED_CHAR", driver, Game.LocalPlayer.Character)
 
@@ -854,7 +854,7 @@ Public Class TankVStyle
                         End If
                     End If
 
-                    If distance2D < 30 AndAlso Not bPlayerDriveATank Then
+                    If distance2D < 30 AndAlso Not bPlayerInOtherVehicle Then
                         If evadePos = Vector3.Zero OrElse attacker.tank.Position.DistanceTo2D(evadePos) < 5 Then
                             Dim v As Vector3 = Vector3.Normalize(Game.LocalPlayer.Character.Position - attacker.tank.Position)
                             evadePos = World.GetNextPositionOnPavement(attacker.tank.Position - v * 35)
@@ -867,10 +867,10 @@ Public Class TankVStyle
                             driver.Task.ClearAll()
                             driver.Task.CruiseWithVehicle(attacker.tank, 80, False)
                         End If
-                    ElseIf bPlayerDriveATank OrElse distance2D > 50 OrElse Not bCanSeePlayer Then
+                    ElseIf bPlayerInOtherVehicle OrElse distance2D > 50 OrElse Not bCanSeePlayer Then
                         Dim dest As Vector3
 
-                        If bPlayerDriveATank Then
+                        If bPlayerInOtherVehicle Then
                             dest = Game.LocalPlayer.Character.CurrentVehicle.Position
                         Else
                             dest = World.GetNextPositionOnPavement(Game.LocalPlayer.Character.Position)
