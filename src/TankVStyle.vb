@@ -398,8 +398,8 @@ Public Class TankVStyle
 
             Dim speed As Double = tank.Speed
             Dim i As Short
-            Dim fr As Short = 8
-            Dim to_ As Short = 3
+            Dim lastTrackExtra As Short = 8
+            Dim firstTrackExtra As Short = 3
             Dim dir As Short = 1
 
             If speed < 0.5 Then Exit Sub
@@ -415,14 +415,14 @@ Public Class TankVStyle
                 ' pushes forward or back below speed 3. Only points within 0.25 m of the ground
                 ' get it.
                 If speed < 3 AndAlso (bMoveForwardDown OrElse bMoveBackwardDown) Then
-                    Dim al As Vector3
+                    Dim dustPos As Vector3
 
                     For i = -3 To 2
-                        al = tank.GetOffsetPosition(Vector3.RelativeLeft * 1.6F + Vector3.RelativeBottom + Vector3.RelativeFront * i)
-                        If Math.Abs(al.Z - al.ToGround.Z) < 0.25 Then myNative.triggerPTFX("imp_bullet_concrete", al, Vector3.Zero, 1)
+                        dustPos = tank.GetOffsetPosition(Vector3.RelativeLeft * 1.6F + Vector3.RelativeBottom + Vector3.RelativeFront * i)
+                        If Math.Abs(dustPos.Z - dustPos.ToGround.Z) < 0.25 Then myNative.triggerPTFX("imp_bullet_concrete", dustPos, Vector3.Zero, 1)
 
-                        al = tank.GetOffsetPosition(Vector3.RelativeRight * 1.6F + Vector3.RelativeBottom + Vector3.RelativeFront * i)
-                        If Math.Abs(al.Z - al.ToGround.Z) < 0.25 Then myNative.triggerPTFX("imp_bullet_concrete", al, Vector3.Zero, 1)
+                        dustPos = tank.GetOffsetPosition(Vector3.RelativeRight * 1.6F + Vector3.RelativeBottom + Vector3.RelativeFront * i)
+                        If Math.Abs(dustPos.Z - dustPos.ToGround.Z) < 0.25 Then myNative.triggerPTFX("imp_bullet_concrete", dustPos, Vector3.Zero, 1)
                     Next
                 End If
             End If
@@ -440,9 +440,9 @@ Public Class TankVStyle
                 actualExtra += dir
 
                 If dir > 0 Then
-                    If actualExtra > fr Then actualExtra = to_
+                    If actualExtra > lastTrackExtra Then actualExtra = firstTrackExtra
                 Else
-                    If actualExtra < to_ Then actualExtra = fr
+                    If actualExtra < firstTrackExtra Then actualExtra = lastTrackExtra
                 End If
 
                 Native.Function.Call("TURN_OFF_VEHICLE_EXTRA", tank, CInt(actualExtra), False)
