@@ -1222,15 +1222,15 @@ Public Class TankVStyle
     End Sub
 
     ''' <summary>
-    ''' With clear True, snapshots living peds within round. With False, arms the kill check that
+    ''' With clear True, snapshots living peds within radius. With False, arms the kill check that
     ''' checkDeadPedsTick runs 500 ms later.
     ''' </summary>
-    Public Shared Sub checkDeadPeds(ByVal pos As Vector3, ByVal clear As Boolean, Optional ByVal round As Double = 30)
+    Public Shared Sub checkDeadPeds(ByVal pos As Vector3, ByVal clear As Boolean, Optional ByVal radius As Double = 30)
         Try
             If clear Then
                 possibleDeadPedsList.Clear()
 
-                For Each p As Ped In World.GetPeds(pos, round)
+                For Each p As Ped In World.GetPeds(pos, radius)
                     Try
                         If p IsNot Nothing AndAlso p.Health > 0 Then possibleDeadPedsList.Add(p)
                     Catch
